@@ -401,7 +401,8 @@ Fault:
 
     ''' <summary>
     ''' Runs once per request because the timer is stopped first. Whatever has arrived when WaitmS
-    ''' has passed is taken as the whole reply. Replies are read here only for codes 3, 6 and 16.
+    ''' has passed is taken as the whole reply. Codes 5 and 6 are both answered with an echo of
+    ''' the request.
     ''' </summary>
     Private Sub MyTimer_tick(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim ReturnValue As Boolean = False
@@ -414,7 +415,7 @@ Fault:
                 Ret = ReadSerialBuffer()
 
                 ReturnValue = ProcessRead(Ret)
-            Case &H6 'write
+            Case &H5, &H6 'write coil, write
                 Ret = ReadSerialBuffer()
                 ReturnValue = ProcessWrite(Ret)
 
@@ -536,7 +537,9 @@ Fault:
             MyCommPort.Encoding = System.Text.Encoding.GetEncoding(1252) 'changes from default utf 8
             MyCommPort.PortName = ComPortName
             MyCommPort.ReadBufferSize = 2000
-            MyCommPort.ReceivedBytesThreshold = 2000
+            ' With no timeout ReadExisting would wait for a first byte; 0 makes a missing reply read
+            ' as "".
+            MyCommPort.ReadTimeout = 0
             MyCommPort.Open()
 
             MyCommPort.DiscardInBuffer()
