@@ -307,8 +307,8 @@ Public Class classmodBUS
 
         Dim ReturnValue As Boolean = True
         If Len(Ret) = 8 Then
+            modBUSBytes = Encoding.GetEncoding(1252).GetBytes(Ret)
             For f = 1 To (Len(Ret))
-                modBUSBytes(f - 1) = CByte(Asc(Mid(Ret, f, 1)))
                 If Message(f - 1) <> modBUSBytes(f - 1) Then ReturnValue = False
 
             Next

@@ -97,6 +97,10 @@ Public Class classmodBUSTests
         Assert.True(Connect())
         Assert.True(modBUS.WriteACoil(1, 6, True))
         Assert.Equal("OK", modBUS.STATUS)
+        ' A one-register read leaves a 7-byte reply behind; the 8-byte echo must still be read.
+        Assert.True(modBUS.ReadRegister(1, 6, 1, 500))
+        Assert.True(modBUS.WriteACoil(1, 6, False))
+        Assert.Equal("OK", modBUS.STATUS)
     End Sub
 
     <Fact>
