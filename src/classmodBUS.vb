@@ -208,7 +208,7 @@ Public Class classmodBUS
 
             ClearMessage()
             Message(0) = NodeAddress 'slave address
-            Message(1) = &H5 'function code 
+            Message(1) = modBUSCode.WRITE_COIL 'function code 
 
             ' An address outside 0 to 65535 overflows the byte assignment, and the Try returns
             ' False.
@@ -233,7 +233,7 @@ Public Class classmodBUS
             ClearmodBUSSerialIn()
             MessageToSerial(Message, 7)
 
-            MyModbusRequest.modBUSCommand = &H5
+            MyModbusRequest.modBUSCommand = modBUSCode.WRITE_COIL
 
             'READ RESPONSE SOME TIME LATER (timer)
 
@@ -272,7 +272,7 @@ Public Class classmodBUS
         On Error GoTo Fault
         ClearMessage()
         Message(0) = NodeAddress 'slave address
-        Message(1) = &H5 'function code 
+        Message(1) = modBUSCode.WRITE_COIL 'function code 
 
         ' An address outside 0 to 65535 overflows here and jumps to Fault.
         Message(2) = CoilAddress \ 256 'SHIFTS THE CONTENTS TO LOWER BYTE
@@ -386,7 +386,7 @@ Fault:
                 Return False
             End If
             'READ RESPONSE.. CONVERT TO NUMERICS
-            If modBUSBytes(0) = MyModbusRequest.Address And modBUSBytes(1) = &H3 And modBUSBytes(2) = (NumberOfBytes - 5) Then
+            If modBUSBytes(0) = MyModbusRequest.Address And modBUSBytes(1) = modBUSCode.READ And modBUSBytes(2) = (NumberOfBytes - 5) Then
                 PStart = 3
 
                 For retbyte = 0 To (MyModbusRequest.DataLength - 1)
@@ -411,15 +411,15 @@ Fault:
         MyTimer.Stop()
         Select Case MyModbusRequest.modBUSCommand
 
-            Case &H3 'read
+            Case modBUSCode.READ 'read
                 Ret = ReadSerialBuffer()
 
                 ReturnValue = ProcessRead(Ret)
-            Case &H5, &H6 'write coil, write
+            Case modBUSCode.WRITE_COIL, modBUSCode.WRITE 'write coil, write
                 Ret = ReadSerialBuffer()
                 ReturnValue = ProcessWrite(Ret)
 
-            Case &H10 'write multi
+            Case modBUSCode.WRITE_MULTI 'write multi
 
                 Ret = ReadSerialBuffer()
 
@@ -592,7 +592,7 @@ Fault:
 
             ClearMessage()
             Message(0) = NodeAddress 'slave address
-            Message(1) = &H10 'function code 
+            Message(1) = modBUSCode.WRITE_MULTI 'function code 
 
             Message(2) = StartAddress \ 256 'SHIFTS THE CONTENTS TO LOWER BYTE
             Message(3) = StartAddress And &HFF 'CLEARS THE HIGHER BYTE
@@ -623,7 +623,7 @@ Fault:
             ClearmodBUSSerialIn()
             MessageToSerial(Message, CByte(8 + NumRegs * 2))
 
-            MyModbusRequest.modBUSCommand = &H10
+            MyModbusRequest.modBUSCommand = modBUSCode.WRITE_MULTI
 
             'READ RESPONSE SOME TIME LATER (timer)
 
@@ -650,7 +650,7 @@ Fault:
 
         ClearMessage()
         Message(0) = NodeAddress 'slave address
-        Message(1) = &H3 'function code 
+        Message(1) = modBUSCode.READ 'function code 
         Message(2) = StartAddress \ 256 'SHIFTS THE CONTENTS TO LOWER BYTE
         Message(3) = StartAddress And &HFF 'CLEARS THE HIGHER BYTE
         Message(4) = DataLength \ 256 'SHIFTS THE CONTENTS TO LOWER BYTE
@@ -697,7 +697,7 @@ Fault:
 
             ' The reply must come from the node asked, carry function 3 and report 2 * DataLength
             ' data bytes; any other reply fails.
-            If modBUSBytes(0) = NodeAddress And modBUSBytes(1) = &H3 And modBUSBytes(2) = (NumberOfBytes - 5) Then
+            If modBUSBytes(0) = NodeAddress And modBUSBytes(1) = modBUSCode.READ And modBUSBytes(2) = (NumberOfBytes - 5) Then
                 Dim StartMB As Integer = 3
 
                 For ReceiveCounter = 0 To (DataLength - 1)
@@ -729,7 +729,7 @@ Fault:
 
         ClearMessage()
         Message(0) = NodeAddress 'slave address
-        Message(1) = &H10 'function code 
+        Message(1) = modBUSCode.WRITE_MULTI 'function code 
 
         Message(2) = StartAddress \ 256 'SHIFTS THE CONTENTS TO LOWER BYTE
         Message(3) = StartAddress And &HFF 'CLEARS THE HIGHER BYTE
@@ -798,7 +798,7 @@ Fault:
         On Error GoTo Fault
         ClearMessage()
         Message(0) = NodeAddress 'slave address
-        Message(1) = &H6 'function code  (WRITE SINGLE VALUE)
+        Message(1) = modBUSCode.WRITE 'function code  (WRITE SINGLE VALUE)
 
         Message(2) = Address \ 256 'SHIFTS THE CONTENTS TO LOWER BYTE
         Message(3) = Address And &HFF 'CLEARS THE HIGHER BYTE
@@ -852,7 +852,7 @@ Fault:
 
             ClearMessage()
             Message(0) = NodeAddress 'slave address
-            Message(1) = &H6 'function code  (WRITE SINGLE VALUE)
+            Message(1) = modBUSCode.WRITE 'function code  (WRITE SINGLE VALUE)
 
             Message(2) = Address \ 256 'SHIFTS THE CONTENTS TO LOWER BYTE
             Message(3) = Address And &HFF 'CLEARS THE HIGHER BYTE
@@ -867,7 +867,7 @@ Fault:
             ClearmodBUSSerialIn()
             MessageToSerial(Message, 7)
 
-            MyModbusRequest.modBUSCommand = &H6
+            MyModbusRequest.modBUSCommand = modBUSCode.WRITE
             MyModbusRequest.expectedRcvLength = NumberOfBytes
             MyModbusRequest.Address = NodeAddress
 
@@ -889,7 +889,7 @@ Fault:
         Try
             ClearMessage()
             Message(0) = NodeAddress 'slave address
-            Message(1) = &H3 'function code 
+            Message(1) = modBUSCode.READ 'function code 
             Message(2) = StartAddress \ 256 'SHIFTS THE CONTENTS TO LOWER BYTE
             Message(3) = StartAddress And &HFF 'CLEARS THE HIGHER BYTE
 
@@ -905,7 +905,7 @@ Fault:
 
             MessageToSerial(Message, 7)
 
-            MyModbusRequest.modBUSCommand = &H3
+            MyModbusRequest.modBUSCommand = modBUSCode.READ
             MyModbusRequest.expectedRcvLength = NumberOfBytes
             MyModbusRequest.Address = NodeAddress
             MyModbusRequest.DataLength = DataLength
