@@ -465,7 +465,7 @@ Fault:
 
     Private Sub DelayTimer_tick(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Stopping at zero keeps the Byte from going below 0.
-        If Pause > 0 Then Pause -= CByte(1)
+        If Pause > 0 Then Pause -= 1
     End Sub
 
     Public Function Connect(ByVal CommNumber As String, ByVal Baud As modBUSBaud, ByVal DataBits As modBUSDataBits, ByVal Parity As modBUSParity, ByVal StopBits As modbusStopBits, ByVal Simulate As Boolean, Optional ByVal ThePort As SerialPort = Nothing) As Boolean
@@ -497,7 +497,7 @@ Fault:
 
         'YES, WE BELIEVE THAT PORT IS NOT INITIALIZED PROPERLY, CLOSE IT THEN OPEN IT
         If MyCommPort.IsOpen = True Then
-            Dim Disc As String = CStr(DisConnect())
+            DisConnect()
         End If
 
         'LOAD COMM SETTINGS
@@ -530,12 +530,10 @@ Fault:
 
         MyCommPort.DataBits = DataBits
 
-        Dim ComPortName As String = CommNumber
         Try
             ' The replies rely on this single-byte encoding: ReadExisting returns one character
             ' per byte, and the bytes are rebuilt from it.
             MyCommPort.Encoding = System.Text.Encoding.GetEncoding(1252) 'changes from default utf 8
-            MyCommPort.PortName = ComPortName
             MyCommPort.ReadBufferSize = 2000
             ' With no timeout ReadExisting would wait for a first byte; 0 makes a missing reply read
             ' as "".
@@ -569,16 +567,13 @@ Fault:
 
         Dim puchMsg As Integer = 0 'array starts at zero
         Do While (DataLen > 0)
-            uIndex = CByte(uchCRCHi Xor Data(puchMsg))
-            uchCRCHi = CByte(uchCRCLo Xor auchCRCHi(uIndex))
+            uIndex = uchCRCHi Xor Data(puchMsg)
+            uchCRCHi = uchCRCLo Xor auchCRCHi(uIndex)
             uchCRCLo = auchCRCLo(uIndex)
-            DataLen -= CByte(1)
+            DataLen -= 1
             puchMsg += 1
         Loop
-        Dim ReturnVal As UInt16
-        ReturnVal = CUShort(CInt(uchCRCHi) * 256)
-        ReturnVal = CUShort(CInt(ReturnVal) Or CInt(uchCRCLo))
-        Return ReturnVal
+        Return CUShort(uchCRCHi * 256 Or uchCRCLo)
     End Function
     Private Sub ClearMessage()
         For Count = 0 To UBound(Message)
@@ -644,7 +639,6 @@ Fault:
         STATUS = "BUSY READ_HOLDING_REGISTERS_INLINE (0x03)"
         Dim b1, b2 As Byte, crcValue As UInt16, ReceiveCounter As Integer
         Dim ReturnValue As Boolean = False
-        Dim Count As Integer = 0
         On Error GoTo Fault
 
 
